@@ -873,6 +873,11 @@ Public Module modPrint
                         items.SubItems.Add(Reader.Item("tpProdName").ToString)
                         items.SubItems.Add(Reader.Item("tpProdVol").ToString)
                         items.SubItems.Add(Reader.Item("tpProdPrice").ToString)
+                        If Not Reader.Item("tpPLU").ToString = "GSA" Then
+                            dSubSumme = dSubSumme + (CDbl(Reader.Item("tpProdPrice").ToString) * CDbl(Reader.Item("tpProdVol").ToString))
+                        Else
+                            dGutscheinSumme = dGutscheinSumme + (CDbl(Reader.Item("tpProdPrice").ToString) * CDbl(Reader.Item("tpProdVol").ToString))
+                        End If
 
                         'Start Zutaten lesen
                         sOldPaidDesc = Reader.Item("tpZutaten").ToString
