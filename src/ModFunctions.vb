@@ -16,18 +16,29 @@ Public Module ModFunctions
     ''' </summary>
     Public Function INI_ReadValueFromSettFile(ByVal sSection As String, ByVal sKey As String, ByVal sDefault As String) As String
         If Not File.Exists(SettingsFile()) Then Return sDefault
+        Dim Lines As String() = File.ReadAllLines(SettingsFile(), Encoding.GetEncoding(1252))
+        Dim iLine As Integer = FindKey(Lines, sSection, sKey, Nothing)
+        If iLine < 0 Then Return sDefault
+        Return Trim(Mid(Lines(iLine), InStr(Lines(iLine), "=") + 1))
+    End Function
+
+    ''' <summary>
+    ''' The index of sKey's line in section sSection, both matched without regard to case, or -1.
+    ''' iSectionEnd is the index after the section's last non-empty line, or -1 without the section.
+    ''' </summary>
+    Private Function FindKey(ByVal Lines As IList(Of String), ByVal sSection As String, ByVal sKey As String, ByRef iSectionEnd As Integer) As Integer
         Dim sCurrent As String = ""
-        For Each sLine As String In File.ReadAllLines(SettingsFile(), Encoding.GetEncoding(1252))
-            Dim sTrim As String = Trim(sLine)
+        iSectionEnd = -1
+        For i As Integer = 0 To Lines.Count - 1
+            Dim sTrim As String = Trim(Lines(i))
             If sTrim.StartsWith("[") And sTrim.EndsWith("]") Then
                 sCurrent = Trim(Mid(sTrim, 2, Len(sTrim) - 2))
             ElseIf String.Equals(sCurrent, sSection, StringComparison.OrdinalIgnoreCase) And InStr(sTrim, "=") > 0 Then
-                If String.Equals(Trim(Left(sTrim, InStr(sTrim, "=") - 1)), sKey, StringComparison.OrdinalIgnoreCase) Then
-                    Return Trim(Mid(sTrim, InStr(sTrim, "=") + 1))
-                End If
+                If String.Equals(Trim(Left(sTrim, InStr(sTrim, "=") - 1)), sKey, StringComparison.OrdinalIgnoreCase) Then Return i
             End If
+            If String.Equals(sCurrent, sSection, StringComparison.OrdinalIgnoreCase) And sTrim <> "" Then iSectionEnd = i + 1
         Next
-        Return sDefault
+        Return -1
     End Function
 
     ''' <summary>
@@ -40,21 +51,13 @@ Public Module ModFunctions
         If File.Exists(SettingsFile()) Then sText = File.ReadAllText(SettingsFile(), TFrom)
         Dim sNewLine As String = IIf(InStr(sText, vbCrLf) > 0, vbCrLf, vbLf)
         Dim Lines As New List(Of String)(Split(sText, sNewLine))
-        Dim sCurrent As String = ""
-        Dim iInsert As Integer = -1
-        For i As Integer = 0 To Lines.Count - 1
-            Dim sTrim As String = Trim(Lines(i))
-            If sTrim.StartsWith("[") And sTrim.EndsWith("]") Then
-                sCurrent = Trim(Mid(sTrim, 2, Len(sTrim) - 2))
-            ElseIf String.Equals(sCurrent, sSection, StringComparison.OrdinalIgnoreCase) And InStr(sTrim, "=") > 0 Then
-                If String.Equals(Trim(Left(sTrim, InStr(sTrim, "=") - 1)), sKey, StringComparison.OrdinalIgnoreCase) Then
-                    Lines(i) = Left(Lines(i), InStr(Lines(i), "=")) & sValue
-                    File.WriteAllText(SettingsFile(), String.Join(sNewLine, Lines), TFrom)
-                    Exit Sub
-                End If
-            End If
-            If String.Equals(sCurrent, sSection, StringComparison.OrdinalIgnoreCase) And sTrim <> "" Then iInsert = i + 1
-        Next
+        Dim iInsert As Integer
+        Dim iLine As Integer = FindKey(Lines, sSection, sKey, iInsert)
+        If iLine >= 0 Then
+            Lines(iLine) = Left(Lines(iLine), InStr(Lines(iLine), "=")) & sValue
+            File.WriteAllText(SettingsFile(), String.Join(sNewLine, Lines), TFrom)
+            Exit Sub
+        End If
         If iInsert < 0 Then
             iInsert = Lines.Count
             If Lines(iInsert - 1) = "" Then iInsert = iInsert - 1
@@ -85,11 +88,11 @@ Public Module ModFunctions
     End Function
 
     ''' <summary>
-    ''' Runs sSql with its ? parameters in order and returns the first column of the first row as
-    ''' text; "" when there is no row or the value is empty.
+    ''' Runs sSql with its ? parameters in order and returns the named columns of the first row as
+    ''' text; "" for each when there is no row or the value is empty.
     ''' </summary>
-    Private Function LookupText(ByVal sSql As String, ByVal ParamArray Values() As Object) As String
-        Dim sResult As String = ""
+    Private Function LookupRow(ByVal sSql As String, ByVal sColumns() As String, ByVal ParamArray Values() As Object) As String()
+        Dim sResult(UBound(sColumns)) As String
         Dim conn As OleDbConnection = DBHelper.GetConnection
         Try
             Dim Command As New OleDbCommand(sSql, conn)
@@ -99,14 +102,16 @@ Public Module ModFunctions
             conn.Open()
             Dim Reader As OleDbDataReader = Command.ExecuteReader()
             If Reader.Read Then
-                If Not IsDBNull(Reader.Item("Wert")) Then sResult = CStr(Reader.Item("Wert"))
+                For i As Integer = 0 To UBound(sColumns)
+                    If Not IsDBNull(Reader.Item(sColumns(i))) Then sResult(i) = CStr(Reader.Item(sColumns(i)))
+                Next
             End If
             Reader.Close()
             conn.Close()
         Catch ex As Exception
             MessageBox.Show(Err.Description)
         End Try
-        Return sResult
+        Return Array.ConvertAll(sResult, Function(sValue) If(sValue, ""))
     End Function
 
     ''' <summary>
@@ -114,7 +119,7 @@ Public Module ModFunctions
     ''' there is none.
     ''' </summary>
     Public Function setBonNrFromOrder(ByVal strBonNr As String) As String
-        Return LookupText("SELECT BonNr AS Wert FROM TBL_BESTELLUNGEN WHERE Rechnungsnr = ?", strBonNr)
+        Return LookupRow("SELECT BonNr FROM TBL_BESTELLUNGEN WHERE Rechnungsnr = ?", {"BonNr"}, strBonNr)(0)
     End Function
 
     ''' <summary>
@@ -122,18 +127,17 @@ Public Module ModFunctions
     ''' "" when not found.
     ''' </summary>
     Public Function setPersonalName(ByVal iPersonalID As Integer, ByVal iVorname As Integer, ByVal iNachname As Integer, ByVal iKassenID As Integer) As String
-        Dim sVorname As String = ""
-        Dim sNachname As String = ""
-        If iVorname = 1 Then sVorname = LookupText("SELECT Vorname AS Wert FROM TBL_PERSONAL WHERE ID = ? AND KassenID = ?", iPersonalID, iKassenID)
-        If iNachname = 1 Then sNachname = LookupText("SELECT Nachname AS Wert FROM TBL_PERSONAL WHERE ID = ? AND KassenID = ?", iPersonalID, iKassenID)
-        Return Trim(sVorname & " " & sNachname)
+        Dim sName() As String = LookupRow("SELECT Vorname, Nachname FROM TBL_PERSONAL WHERE ID = ? AND KassenID = ?", {"Vorname", "Nachname"}, iPersonalID, iKassenID)
+        If Not iVorname = 1 Then sName(0) = ""
+        If Not iNachname = 1 Then sName(1) = ""
+        Return Trim(sName(0) & " " & sName(1))
     End Function
 
     ''' <summary>
     ''' An ingredient line: the marker sArt, a space and the name of ingredient sID.
     ''' </summary>
     Public Function ZutatenFromID(ByVal sArt As String, ByVal sID As String) As String
-        Return sArt & " " & LookupText("SELECT Bezeichnung AS Wert FROM TBL_ZUTATEN WHERE ID = ?", sID)
+        Return sArt & " " & LookupRow("SELECT Bezeichnung FROM TBL_ZUTATEN WHERE ID = ?", {"Bezeichnung"}, sID)(0)
     End Function
 
     ''' <summary>
@@ -141,7 +145,7 @@ Public Module ModFunctions
     ''' there is one. Callers pass iMode 1.
     ''' </summary>
     Public Function BonTitleText(ByVal sTischNr As String, ByVal iEbeneID As Integer, ByVal iMode As Integer) As String
-        Dim sEbene As String = LookupText("SELECT Bezeichnung AS Wert FROM TBL_EBENE WHERE ID = ?", iEbeneID)
+        Dim sEbene As String = LookupRow("SELECT Bezeichnung FROM TBL_EBENE WHERE ID = ?", {"Bezeichnung"}, iEbeneID)(0)
         If sEbene = "" Then Return "Tisch " & sTischNr
         Return "Tisch " & sTischNr & " - " & sEbene
     End Function
