@@ -7,9 +7,16 @@ Public Class JobTests
 
     Private Const LF As String = vbLf
 
-    ''' <summary>Runs sSql through the OleDbCommand of the open connection's own library.</summary>
-    Private Shared Function Query(ByVal conn As Object, ByVal sSql As String) As Object
-        Return Activator.CreateInstance(conn.GetType().Assembly.GetType("System.Data.OleDb.OleDbCommand"), sSql, conn).ExecuteReader()
+    ''' <summary>
+    ''' Opens conn and returns sColumn of the first row of sSql, through the OleDbCommand of the
+    ''' connection's own library.
+    ''' </summary>
+    Private Shared Function FirstValue(ByVal conn As Object, ByVal sSql As String, ByVal sColumn As String) As Object
+        conn.Open()
+        Dim Reader = Activator.CreateInstance(conn.GetType().Assembly.GetType("System.Data.OleDb.OleDbCommand"), sSql, conn).ExecuteReader()
+        Assert.True(Reader.Read())
+        FirstValue = Reader.Item(sColumn)
+        conn.Close()
     End Function
 
     <Fact>
@@ -81,9 +88,9 @@ Public Class JobTests
             Assert.Contains(sTicket & Bytes(27, 33, 0, 27, 97, 0, 27, 33, 0, 27, 33, 0, 27, 33, 0) & "Tisch 5 - Terrasse" & LF, sBon)
         Next
         Assert.DoesNotContain("Bon Nr. 42-4", sBon)
-        Assert.Equal(2, sBon.Split({"Bier    3,2 EUR" & LF}, StringSplitOptions.None).Length - 1)
+        Assert.Equal(2, Occurrences(sBon, "Bier    3,2 EUR" & LF))
         Assert.Contains("Wasser    2 EUR" & LF, sBon)
-        Assert.Equal(3, sBon.Split({Bytes(29, 86, 66, 0)}, StringSplitOptions.None).Length - 1)
+        Assert.Equal(3, Occurrences(sBon, Bytes(29, 86, 66, 0)))
         Assert.Equal("42", INI_ReadValueFromSettFile("GLOBAL", "Bonnummer", ""))
     End Sub
 
@@ -111,13 +118,8 @@ Public Class JobTests
     <Fact>
     Public Sub GetConnection_OpensDatabaseNamedBySettings()
         Setting("GLOBAL", "DBPass", StrCrypt("geheim", 87, True))
-        Dim conn = DBHelper.GetConnection()
 
-        conn.Open()
-        Dim Reader = Query(conn, "SELECT Bezeichnung FROM TBL_EBENE")
-        Assert.True(Reader.Read())
-        Assert.Equal("Terrasse", Reader.Item("Bezeichnung"))
-        conn.Close()
+        Assert.Equal("Terrasse", FirstValue(DBHelper.GetConnection(), "SELECT Bezeichnung FROM TBL_EBENE", "Bezeichnung"))
     End Sub
 
     <Fact>
@@ -126,12 +128,7 @@ Public Class JobTests
         Directory.CreateDirectory(Path.GetDirectoryName(sFile))
         File.Delete(sFile)
         Sql("CREATE TABLE Protokoll (Eintrag TEXT); INSERT INTO Protokoll VALUES ('Start')", sFile)
-        Dim conn = DBHelper.GetConnectionProtokoll()
 
-        conn.Open()
-        Dim Reader = Query(conn, "SELECT Eintrag FROM Protokoll")
-        Assert.True(Reader.Read())
-        Assert.Equal("Start", Reader.Item("Eintrag"))
-        conn.Close()
+        Assert.Equal("Start", FirstValue(DBHelper.GetConnectionProtokoll(), "SELECT Eintrag FROM Protokoll", "Eintrag"))
     End Sub
 End Class

@@ -53,6 +53,11 @@ Public MustInherit Class PrintTestBase
         Return Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(sFile))
     End Function
 
+    ''' <summary>How often sPart stands in sText.</summary>
+    Protected Shared Function Occurrences(ByVal sText As String, ByVal sPart As String) As Integer
+        Return sText.Split({sPart}, StringSplitOptions.None).Length - 1
+    End Function
+
     ''' <summary>Bytes as characters, for comparing with Printed: Bytes(27, 64) is ESC @.</summary>
     Protected Shared Function Bytes(ByVal ParamArray iCodes() As Integer) As String
         Return String.Join("", Array.ConvertAll(iCodes, Function(i) ChrW(i).ToString()))

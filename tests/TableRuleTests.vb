@@ -79,7 +79,7 @@ Public Class TableRuleTests
         PrintTalon("5", "RechnungPrint", 1)
 
         Dim sBon As String = Printed()
-        Assert.Equal(2, sBon.Split({"Schnitzel    9 EUR" & LF & "    + Zwiebeln" & LF & Bytes(27, 33, 0) & New String("-"c, 44)}, StringSplitOptions.None).Length - 1)
+        Assert.Equal(2, Occurrences(sBon, "Schnitzel    9 EUR" & LF & "    + Zwiebeln" & LF & Bytes(27, 33, 0) & New String("-"c, 44)))
         Assert.DoesNotContain("Pommes", sBon)
     End Sub
 End Class
