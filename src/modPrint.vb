@@ -104,6 +104,7 @@ Public Module modPrint
             End While
             conn.Close()
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
         End Try
         Reader = Nothing
@@ -143,10 +144,11 @@ Public Module modPrint
             End While
             conn.Close()
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
         End Try
         Command = Nothing
-        Reader.Close()
+        If Not Reader Is Nothing Then Reader.Close()
         Reader = Nothing
 
         Dim sBonNr As String = setBonNrFromOrder(strBonNr)
@@ -298,8 +300,9 @@ Public Module modPrint
                 iTEL = iTEL + 1
             End While
             conn.Close()
-            ' The last group is still pending when the reader ends, so it is written here.
-            If iCombineRechnung = 1 Then
+            ' The last group is still pending when the reader ends, so it is written here if a row was
+            ' read.
+            If iCombineRechnung = 1 And Not sProdID = "" Then
                 Dim items As ListViewItem
                 items = Liste.Items.Add(sProdID)
                 items.SubItems.Add(sPlu)
@@ -334,7 +337,9 @@ Public Module modPrint
             End If
 
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
+            Exit Sub
         End Try
         'End Artikel lesen
 
@@ -743,6 +748,7 @@ Public Module modPrint
             End While
             conn.Close()
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
         End Try
         Command = Nothing
@@ -911,9 +917,11 @@ Public Module modPrint
             conn.Close()
 
             'ProdName drucken
-            If Not sProdName = "" Then
+            ' sProdName is set only when merging. Without merging the rows are already in the list,
+            ' and the discount below applies to both.
+            If Not sProdName = "" Or Liste.Items.Count > 0 Then
+                Dim itemsLast As ListViewItem
                 If iCombineZR = 1 Then
-                    Dim itemsLast As ListViewItem
                     itemsLast = Liste.Items.Add(sNewProdNr)
                     itemsLast.SubItems.Add(sPlu)
                     itemsLast.SubItems.Add(sSitzplatz)
@@ -950,22 +958,22 @@ Public Module modPrint
                         itemsLast.SubItems.Add("")
                         itemsLast.SubItems.Add("")
                     End If
+                End If
 
-                    'Rabatt
-                    If dRabatt > 0 Then
-                        ' The discount is a percentage of the non-voucher subtotal. For example,
-                        ' 50.00 at 10 % gives 5.00.
-                        dRabattSumme = (dSubSumme / 100) * dRabatt
-                        itemsLast = Liste.Items.Add("")
-                        itemsLast.SubItems.Add("KRT")
-                        itemsLast.SubItems.Add("")
-                        itemsLast.SubItems.Add("")
-                        itemsLast.SubItems.Add("K-Rabatt " & CStr(dRabatt) & "%")
-                        itemsLast.SubItems.Add("1")
-                        ' x − 2x is −x, so a 5.00 discount is stored as −5.00. With quantity "1"
-                        ' it prints as "1 x K-Rabatt 10%" followed by −5.00.
-                        itemsLast.SubItems.Add(CStr(dRabattSumme - (2 * dRabattSumme)))
-                    End If
+                'Rabatt
+                If dRabatt > 0 Then
+                    ' The discount is a percentage of the non-voucher subtotal. For example,
+                    ' 50.00 at 10 % gives 5.00.
+                    dRabattSumme = (dSubSumme / 100) * dRabatt
+                    itemsLast = Liste.Items.Add("")
+                    itemsLast.SubItems.Add("KRT")
+                    itemsLast.SubItems.Add("")
+                    itemsLast.SubItems.Add("")
+                    itemsLast.SubItems.Add("K-Rabatt " & CStr(dRabatt) & "%")
+                    itemsLast.SubItems.Add("1")
+                    ' x − 2x is −x, so a 5.00 discount is stored as −5.00. With quantity "1"
+                    ' it prints as "1 x K-Rabatt 10%" followed by −5.00.
+                    itemsLast.SubItems.Add(CStr(dRabattSumme - (2 * dRabattSumme)))
                 End If
             End If
 
@@ -974,7 +982,9 @@ Public Module modPrint
             dEndSumme = dSubSumme - dRabattSumme + dGutscheinSumme
 
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
+            Exit Sub
         End Try
 
         'ENDE
@@ -1284,6 +1294,7 @@ Public Module modPrint
             End While
             conn.Close()
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
         End Try
         Command = Nothing
@@ -1481,7 +1492,9 @@ Public Module modPrint
                 End If
             End If
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
+            Exit Sub
         End Try
 
         'ENDE
@@ -1817,6 +1830,7 @@ Public Module modPrint
             End While
             conn.Close()
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
         End Try
         Command = Nothing
@@ -1937,6 +1951,7 @@ Public Module modPrint
             End While
             conn.Close()
         Catch ex As Exception
+            conn.Close()
             MessageBox.Show(Err.Description)
         End Try
 
@@ -2084,7 +2099,6 @@ Public Module modPrint
         For iTEL = 0 To Liste.Items.Count - 1
             ' Discount rows (KRT) never get a ticket.
             If Not Liste.Items(iTEL).SubItems(1).Text = "KRT" Then
-                j = j + 1
                 ' Before each new article, the previous ticket is closed with separator, date,
                 ' waiter, feed and cut. The first article has nothing to close, because sPrintBon
                 ' is still empty. The last ticket is closed after the loop.
@@ -2106,6 +2120,7 @@ Public Module modPrint
                     Not Liste.Items(iTEL).SubItems(1).Text = "BL" Then
                     ' Every ticket repeats the init string and ESC = 1, so each one starts from
                     ' the configured state after the previous cut.
+                    j = j + 1
                     sPrintBon = sPrintBon & changeChar(sBon)
                     sPrintBon = sPrintBon & Chr(27) & Chr(61) & Chr(1) 'enable Device
                     sPrintBon = sPrintBon & Chr(27) & Chr(97) & Chr(0) 'Reset Align
@@ -2324,6 +2339,9 @@ Public Module modPrint
             Case 2
                 strFooterAlign = 1
         End Select
+        ' zPrice has to be a number in the current culture. CDbl throws otherwise, outside any
+        ' Try, before the printer is opened.
+        Dim strPrice As String = Format(CDbl(zPrice), "#,##0.00;")
         'Start drucken
         Dim hPrinter As Long
         Dim di As Long
@@ -2385,9 +2403,7 @@ Public Module modPrint
         sPrintBon = sPrintBon + Chr(27) & Chr(100) & Chr(1) 'Feed reverse
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(0)
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & " "
-        ' zPrice has to be a number in the current culture. CDbl throws otherwise, outside any
-        ' Try.
-        sPrintBon = sPrintBon + " Wert: " + Format(CDbl(zPrice), "#,##0.00;") + " " + ConvertToZeichen(sSmCurrency) & changeChar(sLineFeed)
+        sPrintBon = sPrintBon + " Wert: " + strPrice + " " + ConvertToZeichen(sSmCurrency) & changeChar(sLineFeed)
         sPrintBon = sPrintBon + Chr(27) & Chr(100) & Chr(1) 'Feed reverse
         sKartenText = BonCode
 

@@ -11,17 +11,23 @@ Public Class ReceiptRuleTests
     End Sub
 
     <Fact>
-    Public Sub CombineRechnung_MergesAdjacentEqualRowsAndWritesLastGroup()
+    Public Sub CombineRechnung_MergesAdjacentEqualRowsAndWritesLastGroupIfAny()
         Setting("GLOBAL", "CombineRechnung", "1")
         Sql("INSERT INTO tbl_vwaren VALUES (1, 1, '20', 'Cola', 1, 2.5, '19', '', '', '', 0), (2, 1, '30', 'Bier', 1, 3, '19', '', '', '', 0)," &
-            " (3, 1, '20', 'Cola', 1, 2.5, '19', '', '', '', 0), (4, 1, '20', 'Cola', 1, 2.8, '19', '', '', '', 0)")
+            " (3, 1, '20', 'Cola', 1, 2.5, '19', '', '', '', 0), (4, 1, '20', 'Cola', 1, 2.8, '19', '', '', '', 0);" &
+            "INSERT INTO TBL_BESTELLUNGEN VALUES ('R-2', 2, 'Bar', '', '', 0, 7, '', 1, '2026-12-16 12:30:00');" &
+            "INSERT INTO tbl_vwaren VALUES (5, 2, '20', 'Cola', 1, 2.5, '19', '', '', '', 1)")
 
         PrintFromBonNr("R-1", 1, "RechnungPrint", 0)
-
         Dim sBon As String = Printed()
+        PrintFromBonNr("R-2", 1, "RechnungPrint", 0)
+        Dim sStorniert As String = Printed().Substring(sBon.Length)
+
         Assert.Contains("Cola                2 x    2,50 19%     5,00" & LF & "Cola                1 x    2,80 19%     2,80" & LF &
                         "Bier                1 x    3,00 19%     3,00" & LF, sBon)
         Assert.Contains("Gesamt EUR: 10,80" & LF, sBon)
+        Assert.Contains("Rechnung: R-2" & LF & Bytes(27, 33, 0) & New String("-"c, 44) & LF & Bytes(27, 97, 0, 27, 33, 0, 27, 33, 0) & New String("-"c, 44), sStorniert)
+        Assert.Contains("Gesamt EUR: 0,00" & LF, sStorniert)
     End Sub
 
     <Fact>

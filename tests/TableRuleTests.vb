@@ -22,8 +22,9 @@ Public Class TableRuleTests
     End Sub
 
     <Fact>
-    Public Sub InterimBillWithoutMerging_AddsVouchersAndShowsSeats()
-        Sql("INSERT INTO TBL_TEMP VALUES (1, 5, 1, '20', 3, NULL, 'Cola', 2, 2.5, '19', '+1', '', 0, 0), (2, 5, 1, 'GSA', NULL, NULL, 'Gutschein', 1, -2, '0', '', '', 0, 0)")
+    Public Sub InterimBillWithoutMerging_AddsVouchersShowsSeatsAndTakesDiscount()
+        Sql("UPDATE TBL_TISCHE SET KundenRabatt = 10;" &
+            "INSERT INTO TBL_TEMP VALUES (1, 5, 1, '20', 3, NULL, 'Cola', 2, 2.5, '19', '+1', '', 0, 0), (2, 5, 1, 'GSA', NULL, NULL, 'Gutschein', 1, -2, '0', '', '', 0, 0)")
         Setting("GLOBAL", "ZutatenPrint", "0")
 
         PrintZR("5", "RechnungPrint")
@@ -31,7 +32,8 @@ Public Class TableRuleTests
         Dim sBon As String = Printed()
         Assert.Contains(" 3| 2 x Cola" & LF & "     5,00 EUR" & LF, sBon)
         Assert.DoesNotContain("Zwiebeln", sBon)
-        Assert.Contains("Gesamt EUR: 3,00" & LF, sBon)
+        Assert.Contains(" 1 x K-Rabatt 10%" & LF & "     -0,50 EUR" & LF, sBon)
+        Assert.Contains("Gesamt EUR: 2,50" & LF, sBon)
     End Sub
 
     <Fact>

@@ -24,8 +24,14 @@ Namespace Global.System.Data.OleDb
             Next
         End Sub
 
-        ''' <summary>Opens the database file; a file that does not exist fails, as with Jet.</summary>
+        ''' <summary>
+        ''' Opens the database file; a file that does not exist, or a connection that is already
+        ''' open, fails, as with Jet.
+        ''' </summary>
         Public Sub Open()
+            If Sqlite IsNot Nothing Then
+                Throw New InvalidOperationException("The connection was not closed. The connection's current state is open.")
+            End If
             If Not IO.File.Exists(sDataSource) Then
                 Throw New IO.FileNotFoundException("Could not find file '" & sDataSource & "'.", sDataSource)
             End If
