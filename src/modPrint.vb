@@ -9,7 +9,7 @@ Public Module modPrint
     ''' empty or unknown number ends the method with a message.
     ''' </summary>
     Public Sub PrintFromBonNr(ByVal strBonNr As String, ByVal intPrintMode As Integer, ByVal strPrinter As String, ByVal iDrawer As Integer)
-        Dim sTax As String = ""
+        Dim sPrinterName As String = ""
         Dim sBon As String = ""
         Dim sCutter As String = ""
         Dim sCashDraw As String = ""
@@ -345,7 +345,7 @@ Public Module modPrint
 
         Select Case INI_ReadValueFromSettFile("DRUCKER", strPrinter, "")
             Case "1" 'Bondrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 ' CashDrawPort decides how the drawer opens: "1" uses the printer's own command
@@ -363,7 +363,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusUnten", "")
             Case "2" 'Küchendrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
                 sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
@@ -377,7 +377,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3" 'Theke
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
@@ -467,7 +467,7 @@ Public Module modPrint
         Dim lR As Long
 
         ' If OpenPrinter fails, the method returns silently and nothing is printed.
-        lR = RawPrinterHelper.OpenPrinter(sTax, hPrinter, 0)
+        lR = RawPrinterHelper.OpenPrinter(sPrinterName, hPrinter, 0)
 
         If lR = 0 Then
             Exit Sub
@@ -678,7 +678,7 @@ Public Module modPrint
     ''' layout keys. Nothing prints when the table number is empty or no rows are found.
     ''' </summary>
     Public Sub PrintZR(ByVal strTischNr As String, ByVal strPrinter As String)
-        Dim sTax As String = ""
+        Dim sPrinterName As String = ""
         Dim sBon As String = ""
         Dim sCutter As String = ""
         Dim sCashDraw As String = ""
@@ -995,7 +995,7 @@ Public Module modPrint
 
         Select Case INI_ReadValueFromSettFile("DRUCKER", strPrinter, "")
             Case "1" 'Bondrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "BPCashDraw", "")
@@ -1008,7 +1008,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusUnten", "")
             Case "2" 'Küchendrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw", "")
@@ -1021,7 +1021,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3" 'Theke
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
@@ -1087,7 +1087,7 @@ Public Module modPrint
         Dim di As Long
         Dim lR As Long
 
-        lR = RawPrinterHelper.OpenPrinter(sTax, hPrinter, 0)
+        lR = RawPrinterHelper.OpenPrinter(sPrinterName, hPrinter, 0)
 
         If lR = 0 Then
             Exit Sub
@@ -1207,7 +1207,7 @@ Public Module modPrint
     ''' not yet printed. It then raises the stored Bonnummer by one.
     ''' </summary>
     Public Sub PrintOrder(ByVal strTischNr As String, ByVal strPrinter As String, ByVal intArtikelMode As Integer, ByVal intKassenID As Integer)
-        Dim sTax As String = ""
+        Dim sPrinterName As String = ""
         Dim sBon As String = ""
         Dim sCutter As String = ""
         Dim sCashDraw As String = ""
@@ -1504,7 +1504,7 @@ Public Module modPrint
 
         Select Case INI_ReadValueFromSettFile("DRUCKER", strPrinter, "")
             Case "1" 'Bondrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "BPCashDraw", "")
@@ -1517,7 +1517,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusUnten", "")
             Case "2" 'Küchendrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw", "")
@@ -1530,7 +1530,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3" 'Theke
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
@@ -1543,7 +1543,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusUnten", "")
             Case "4" 'Küchendrucker2
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter2", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter2", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes2", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter2", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw2", "")
@@ -1556,7 +1556,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten2", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten2", "")
             Case "5" 'Küchendrucker3
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter3", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter3", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes3", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter3", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw3", "")
@@ -1620,7 +1620,7 @@ Public Module modPrint
         Dim di As Long
         Dim lR As Long
 
-        lR = RawPrinterHelper.OpenPrinter(sTax, hPrinter, 0)
+        lR = RawPrinterHelper.OpenPrinter(sPrinterName, hPrinter, 0)
 
         If lR = 0 Then
             Exit Sub
@@ -1756,7 +1756,7 @@ Public Module modPrint
     ''' Bonnummer.
     ''' </summary>
     Public Sub PrintTalon(ByVal strTischNr As String, ByVal strPrinter As String, ByVal intArtikelMode As Integer)
-        Dim sTax As String = ""
+        Dim sPrinterName As String = ""
         Dim sBon As String = ""
         Dim sCutter As String = ""
         Dim sCashDraw As String = ""
@@ -1962,7 +1962,7 @@ Public Module modPrint
 
         Select Case INI_ReadValueFromSettFile("DRUCKER", strPrinter, "")
             Case "1" 'Bondrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "BPCashDraw", "")
@@ -1975,7 +1975,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusUnten", "")
             Case "2" 'Küchendrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw", "")
@@ -1988,7 +1988,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3" 'Theke
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
@@ -2001,7 +2001,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusUnten", "")
             Case "4" 'Küchendrucker2
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter2", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter2", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes2", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter2", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw2", "")
@@ -2014,7 +2014,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten2", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten2", "")
             Case "5" 'Küchendrucker3
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter3", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter3", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes3", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter3", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw3", "")
@@ -2078,7 +2078,7 @@ Public Module modPrint
         Dim di As Long
         Dim lR As Long
 
-        lR = RawPrinterHelper.OpenPrinter(sTax, hPrinter, 0)
+        lR = RawPrinterHelper.OpenPrinter(sPrinterName, hPrinter, 0)
 
         If lR = 0 Then
             Exit Sub
@@ -2216,7 +2216,7 @@ Public Module modPrint
     ''' copy mark under the header.
     ''' </summary>
     Public Sub getGSBonPrint(ByVal BonNr As String, ByVal BonCode As String, ByVal sKundenText As String, ByVal zText As String, ByVal zVon As String, ByVal zBis As String, ByVal zPrice As String, ByVal sCopy As Integer)
-        Dim sTax As String = ""
+        Dim sPrinterName As String = ""
         Dim sBon As String = ""
         Dim sCutter As String = ""
         Dim sCashDraw As String = ""
@@ -2251,7 +2251,7 @@ Public Module modPrint
         '-----------------
         Select Case INI_ReadValueFromSettFile("DRUCKER", "RechnungPrint", "")
             Case "1" 'Bondrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort", "")
@@ -2265,7 +2265,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusUnten", "")
             Case "2" 'Küchendrucker
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
                 sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
@@ -2279,7 +2279,7 @@ Public Module modPrint
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten", "")
             Case "3" 'Theke
-                sTax = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
+                sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
                 sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
@@ -2347,7 +2347,7 @@ Public Module modPrint
         Dim di As Long
         Dim lR As Long
 
-        lR = RawPrinterHelper.OpenPrinter(sTax, hPrinter, 0)
+        lR = RawPrinterHelper.OpenPrinter(sPrinterName, hPrinter, 0)
 
         If lR = 0 Then
             Exit Sub
