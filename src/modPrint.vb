@@ -19,7 +19,7 @@ Public Module modPrint
         Dim sZeichen As String = ""
         Dim iLogoVorne As Integer = 0
         Dim iLogoModusVorne As Integer = 0
-        Dim iBonFooterField As Integer = 0
+        Dim iPaperWidth As Integer = 0
         Dim iLogoUnten As Integer = 0
         Dim iLogoModusUnten As Integer = 0
         Dim Reader As System.Data.OleDb.OleDbDataReader
@@ -357,7 +357,7 @@ Public Module modPrint
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "BPLinefeed", "")
                 ' These integers receive INI text by implicit conversion, so an empty or
                 ' non-numeric value throws here, outside any Try.
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
@@ -371,7 +371,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
@@ -385,7 +385,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "TPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
@@ -395,9 +395,9 @@ Public Module modPrint
         Dim j As Integer
         ' Separator length is half the paper value plus 4, rounded by CInt half to even. A value
         ' of 80 gives 44 characters; 57 gives 32, because 32.5 rounds to 32.
-        Dim sNumber As Integer = CInt(iBonFooterField / 2 + 4)
-        Dim sTrennLinie As String = New String("-"c, sNumber)
-        Dim sGrossLinie As String = New String("="c, sNumber)
+        Dim iLineWidth As Integer = CInt(iPaperWidth / 2 + 4)
+        Dim sTrennLinie As String = New String("-"c, iLineWidth)
+        Dim sGrossLinie As String = New String("="c, iLineWidth)
         ' Thirty spaces serve as left padding for the right-aligned columns. Column widths above
         ' 30 would not be fully padded.
         Dim sFreezeZeichen As String = New String(" "c, 30)
@@ -687,7 +687,7 @@ Public Module modPrint
         Dim sLineFeed As String = ""
         Dim iLogoVorne As Integer = 0
         Dim iLogoModusVorne As Integer = 0
-        Dim iBonFooterField As Integer = 0
+        Dim iPaperWidth As Integer = 0
         Dim iLogoUnten As Integer = 0
         Dim iLogoModusUnten As Integer = 0
         Dim iSetBP As Integer = 0
@@ -1002,7 +1002,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "BPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "BPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "BPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
@@ -1015,7 +1015,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
@@ -1028,16 +1028,16 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "TPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusUnten", "")
         End Select
         'variablen festlegen
-        Dim sNumber As Integer = CInt(iBonFooterField / 2 + 4)
-        Dim sTrennLinie As String = New String("-"c, sNumber)
-        Dim sGrossLinie As String = New String("="c, sNumber)
+        Dim iLineWidth As Integer = CInt(iPaperWidth / 2 + 4)
+        Dim sTrennLinie As String = New String("-"c, iLineWidth)
+        Dim sGrossLinie As String = New String("="c, iLineWidth)
         Dim sFreezeZeichen As String = New String(" "c, 30)
         sCurrency = INI_ReadValueFromSettFile("GLOBAL", "Currency", "")
         sSmCurrency = INI_ReadValueFromSettFile("GLOBAL", "smCurrency", "")
@@ -1216,7 +1216,7 @@ Public Module modPrint
         Dim sLineFeed As String = ""
         Dim iLogoVorne As Integer = 0
         Dim iLogoModusVorne As Integer = 0
-        Dim iBonFooterField As Integer = 0
+        Dim iPaperWidth As Integer = 0
         Dim iLogoUnten As Integer = 0
         Dim iLogoModusUnten As Integer = 0
         Dim SqlCommand As String = ""
@@ -1511,7 +1511,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "BPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "BPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "BPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
@@ -1524,7 +1524,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
@@ -1537,7 +1537,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "TPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
@@ -1550,7 +1550,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont2", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont2", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed2", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper2", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper2", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne2", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne2", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten2", "")
@@ -1563,16 +1563,16 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont3", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont3", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed3", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper3", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper3", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne3", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne3", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten3", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten3", "")
         End Select
         'variablen festlegen
-        Dim sNumber As Integer = CInt(iBonFooterField / 2 + 4)
-        Dim sTrennLinie As String = New String("-"c, sNumber)
-        Dim sGrossLinie As String = New String("="c, sNumber)
+        Dim iLineWidth As Integer = CInt(iPaperWidth / 2 + 4)
+        Dim sTrennLinie As String = New String("-"c, iLineWidth)
+        Dim sGrossLinie As String = New String("="c, iLineWidth)
         Dim sFreezeZeichen As String = New String(" "c, 30)
         sCurrency = INI_ReadValueFromSettFile("GLOBAL", "Currency", "")
         sSmCurrency = INI_ReadValueFromSettFile("GLOBAL", "smCurrency", "")
@@ -1765,7 +1765,7 @@ Public Module modPrint
         Dim sLineFeed As String = ""
         Dim iLogoVorne As Integer = 0
         Dim iLogoModusVorne As Integer = 0
-        Dim iBonFooterField As Integer = 0
+        Dim iPaperWidth As Integer = 0
         Dim iLogoUnten As Integer = 0
         Dim iLogoModusUnten As Integer = 0
         Dim SqlCommand As String = ""
@@ -1969,7 +1969,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "BPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "BPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "BPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
@@ -1982,7 +1982,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
@@ -1995,7 +1995,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "TPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
@@ -2008,7 +2008,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont2", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont2", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed2", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper2", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper2", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne2", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne2", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten2", "")
@@ -2021,16 +2021,16 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont3", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont3", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed3", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper3", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper3", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne3", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne3", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten3", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusUnten3", "")
         End Select
         'variablen festlegen
-        Dim sNumber As Integer = CInt(iBonFooterField / 2 + 4)
-        Dim sTrennLinie As String = New String("-"c, sNumber)
-        Dim sGrossLinie As String = New String("="c, sNumber)
+        Dim iLineWidth As Integer = CInt(iPaperWidth / 2 + 4)
+        Dim sTrennLinie As String = New String("-"c, iLineWidth)
+        Dim sGrossLinie As String = New String("="c, iLineWidth)
         Dim sFreezeZeichen As String = New String(" "c, 30)
         sCurrency = INI_ReadValueFromSettFile("GLOBAL", "Currency", "")
         sSmCurrency = INI_ReadValueFromSettFile("GLOBAL", "smCurrency", "")
@@ -2225,7 +2225,7 @@ Public Module modPrint
         Dim sLineFeed As String = ""
         Dim iLogoVorne As Integer = 0
         Dim iLogoModusVorne As Integer = 0
-        Dim iBonFooterField As Integer = 0
+        Dim iPaperWidth As Integer = 0
         Dim iLogoUnten As Integer = 0
         Dim iLogoModusUnten As Integer = 0
 
@@ -2259,7 +2259,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "BPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "BPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "BPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "BPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "BPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "BPLogoUnten", "")
@@ -2273,7 +2273,7 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "KPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "KPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "KPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "KPLogoUnten", "")
@@ -2287,16 +2287,16 @@ Public Module modPrint
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
                 sLineFeed = INI_ReadValueFromSettFile("DRUCKER", "TPLinefeed", "")
-                iBonFooterField = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
+                iPaperWidth = INI_ReadValueFromSettFile("DRUCKER", "TPPaper", "")
                 iLogoVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoVorne", "")
                 iLogoModusVorne = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusVorne", "")
                 iLogoUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoUnten", "")
                 iLogoModusUnten = INI_ReadValueFromSettFile("DRUCKER", "TPLogoModusUnten", "")
         End Select
         'variablen festlegen
-        Dim sNumber As Integer = CInt(iBonFooterField / 2 + 4)
-        Dim sTrennLinie As String = New String("-"c, sNumber)
-        Dim sGrossLinie As String = New String("="c, sNumber)
+        Dim iLineWidth As Integer = CInt(iPaperWidth / 2 + 4)
+        Dim sTrennLinie As String = New String("-"c, iLineWidth)
+        Dim sGrossLinie As String = New String("="c, iLineWidth)
         Dim sFreezeZeichen As String = New String(" "c, 30)
         sCurrency = INI_ReadValueFromSettFile("GLOBAL", "Currency", "")
         sSmCurrency = INI_ReadValueFromSettFile("GLOBAL", "smCurrency", "")
