@@ -16,7 +16,7 @@ Public Module modPrint
         Dim sTitleFont As String = ""
         Dim sInhaltFont As String = ""
         Dim sLineFeed As String = ""
-        Dim sZeichen As String = ""
+        Dim sCashDrawPort As String = ""
         Dim iLogoVorne As Integer = 0
         Dim iLogoModusVorne As Integer = 0
         Dim iPaperWidth As Integer = 0
@@ -350,7 +350,7 @@ Public Module modPrint
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
                 ' CashDrawPort decides how the drawer opens: "1" uses the printer's own command
                 ' and "2" uses openDraw. Any other value never opens it, even with iDrawer = 1.
-                sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort", "")
+                sCashDrawPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "BPCashDraw", "")
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "BPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "BPTitleFont", "")
@@ -366,7 +366,7 @@ Public Module modPrint
                 sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
-                sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
+                sCashDrawPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw", "")
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
@@ -380,7 +380,7 @@ Public Module modPrint
                 sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
-                sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
+                sCashDrawPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
@@ -656,11 +656,11 @@ Public Module modPrint
         sPrintBon = sPrintBon & changeChar(sCutter) 'Papier Cutter
 
         'Kassenlade öffnen
-        If sZeichen = "1" And iDrawer = 1 Then
+        If sCashDrawPort = "1" And iDrawer = 1 Then
             ' With CashDrawPort "1", the drawer command follows the cut inside the same print job.
             sPrintBon = sPrintBon & changeChar(sCashDraw) 'Kassenlade öffnen
         End If
-        If sZeichen = "2" And iDrawer = 1 Then
+        If sCashDrawPort = "2" And iDrawer = 1 Then
             ' With CashDrawPort "2", the drawer is opened over the serial port at this point,
             ' before the receipt is sent to the spooler.
             openDraw()
@@ -2230,7 +2230,7 @@ Public Module modPrint
         Dim iLogoModusUnten As Integer = 0
 
         'Variable für ESC/Pos-Drucker
-        Dim sZeichen As String = ""
+        Dim sCashDrawPort As String = ""
         'variablen festlegen
         Dim iSetBP As Integer = 0
         Dim iSetBS As Integer = 0
@@ -2254,7 +2254,7 @@ Public Module modPrint
                 sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "BonPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "BPCutter", "")
-                sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort", "")
+                sCashDrawPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "BPCashDraw", "")
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "BPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "BPTitleFont", "")
@@ -2268,7 +2268,7 @@ Public Module modPrint
                 sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "KuechenPrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "KPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "KPCutter", "")
-                sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
+                sCashDrawPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort2", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "KPCashDraw", "")
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "KPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "KPTitleFont", "")
@@ -2282,7 +2282,7 @@ Public Module modPrint
                 sPrinterName = INI_ReadValueFromSettFile("DRUCKER", "ThekePrinter", "")
                 sBon = INI_ReadValueFromSettFile("DRUCKER", "BPInitializes", "")
                 sCutter = INI_ReadValueFromSettFile("DRUCKER", "TPCutter", "")
-                sZeichen = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
+                sCashDrawPort = INI_ReadValueFromSettFile("DRUCKER", "CashDrawPort3", "")
                 sCashDraw = INI_ReadValueFromSettFile("DRUCKER", "TPCashDraw", "")
                 sInhaltFont = INI_ReadValueFromSettFile("DRUCKER", "TPFont", "")
                 sTitleFont = INI_ReadValueFromSettFile("DRUCKER", "TPTitleFont", "")
