@@ -50,7 +50,7 @@ Public Module modPrint
         Dim dProdVol As Double = 0
         Dim strProdPrice As String = ""
         Dim sProdTax As String = ""
-        Dim strPaidDesc As String = ""
+        Dim sZutaten As String = ""
         Dim sBeilage As String = ""
         Dim _tmpTextCode() As String
         Dim sPaid As String = ""
@@ -199,7 +199,7 @@ Public Module modPrint
                         sProdName = Reader.Item("ProdName").ToString
                         dProdVol = CDbl(Reader.Item("ProdVol").ToString)
                         strProdPrice = Reader.Item("ProdPrice").ToString
-                        strPaidDesc = Reader.Item("vZutaten").ToString
+                        sZutaten = Reader.Item("vZutaten").ToString
                         sBeilage = Reader.Item("vBeilage").ToString
                         sProdTax = Reader.Item("ProdTax").ToString
                     Else
@@ -209,7 +209,7 @@ Public Module modPrint
                         ' with quantity 2.
                         If sProdName = Reader.Item("ProdName").ToString And _
                            strProdPrice = Reader.Item("ProdPrice").ToString And _
-                           strPaidDesc = Reader.Item("vZutaten").ToString And _
+                           sZutaten = Reader.Item("vZutaten").ToString And _
                            sBeilage = Reader.Item("vBeilage").ToString Then
                             dProdVol = dProdVol + CDbl(Reader.Item("ProdVol").ToString)
                         Else
@@ -223,8 +223,8 @@ Public Module modPrint
                             tmpItems.SubItems.Add(strProdPrice)
                             tmpItems.SubItems.Add(sProdTax)
 
-                            If Not strPaidDesc = "" Then
-                                _tmpTextCode = Split(strPaidDesc, ",")
+                            If Not sZutaten = "" Then
+                                _tmpTextCode = Split(sZutaten, ",")
                                 For iTEL = 0 To UBound(_tmpTextCode)
                                     tmpItems = Liste.Items.Add("")
                                     tmpItems.SubItems.Add("ZT")
@@ -257,7 +257,7 @@ Public Module modPrint
                             sProdName = Reader.Item("ProdName").ToString
                             dProdVol = CDbl(Reader.Item("ProdVol").ToString)
                             strProdPrice = Reader.Item("ProdPrice").ToString
-                            strPaidDesc = Reader.Item("vZutaten").ToString
+                            sZutaten = Reader.Item("vZutaten").ToString
                             sBeilage = Reader.Item("vBeilage").ToString
                             sProdTax = Reader.Item("ProdTax").ToString
                         End If
@@ -271,10 +271,10 @@ Public Module modPrint
                     items.SubItems.Add(Reader.Item("ProdPrice").ToString)
                     items.SubItems.Add(Reader.Item("ProdTax").ToString)
 
-                    strPaidDesc = Reader.Item("vZutaten").ToString
+                    sZutaten = Reader.Item("vZutaten").ToString
                     sBeilage = Reader.Item("vBeilage").ToString
-                    If Not strPaidDesc = "" Then
-                        _tmpTextCode = Split(strPaidDesc, ",")
+                    If Not sZutaten = "" Then
+                        _tmpTextCode = Split(sZutaten, ",")
                         For iTEL = 0 To UBound(_tmpTextCode)
                             items = Liste.Items.Add("")
                             items.SubItems.Add("ZT")
@@ -311,8 +311,8 @@ Public Module modPrint
                 items.SubItems.Add(strProdPrice)
                 items.SubItems.Add(sProdTax)
 
-                If Not strPaidDesc = "" Then
-                    _tmpTextCode = Split(strPaidDesc, ",")
+                If Not sZutaten = "" Then
+                    _tmpTextCode = Split(sZutaten, ",")
                     For iTEL = 0 To UBound(_tmpTextCode)
                         items = Liste.Items.Add("")
                         items.SubItems.Add("ZT")
@@ -712,7 +712,7 @@ Public Module modPrint
         Dim sOldProdPrice As String = ""
         Dim sSitzplatz As String = ""
         Dim sGang As String = ""
-        Dim sOldPaidDesc As String = ""
+        Dim sOldZutaten As String = ""
         Dim sOldSubProdName As String = ""
         Dim TextCodeField() As String
         Dim SqlCommand As String = ""
@@ -806,7 +806,7 @@ Public Module modPrint
                             sProdName = Reader.Item("tpProdName").ToString
                             dOldProdMenge = CDbl(Reader.Item("tpProdVol").ToString)
                             sOldProdPrice = Reader.Item("tpProdPrice").ToString
-                            sOldPaidDesc = Reader.Item("tpZutaten").ToString
+                            sOldZutaten = Reader.Item("tpZutaten").ToString
                             sOldSubProdName = Reader.Item("tpBeilage").ToString
                         Else
                             ' The merge key is name, price, tpZutaten and tpBeilage. Seat, course
@@ -814,7 +814,7 @@ Public Module modPrint
                             ' different seats merge under the first row's seat.
                             If sProdName = Reader.Item("tpProdName").ToString And _
                                sOldProdPrice = Reader.Item("tpProdPrice").ToString And _
-                               sOldPaidDesc = Reader.Item("tpZutaten").ToString And _
+                               sOldZutaten = Reader.Item("tpZutaten").ToString And _
                                sOldSubProdName = Reader.Item("tpBeilage").ToString Then
                                 dOldProdMenge = dOldProdMenge + CDbl(Reader.Item("tpProdVol").ToString)
                             Else
@@ -835,8 +835,8 @@ Public Module modPrint
                                     dGutscheinSumme = dGutscheinSumme + (CDbl(sOldProdPrice) * dOldProdMenge)
                                 End If
 
-                                If Not sOldPaidDesc = "" Then
-                                    TextCodeField = Split(sOldPaidDesc, ",")
+                                If Not sOldZutaten = "" Then
+                                    TextCodeField = Split(sOldZutaten, ",")
                                     For iTEL = 0 To UBound(TextCodeField)
                                         items = Liste.Items.Add("")
                                         items.SubItems.Add("ZT")
@@ -866,7 +866,7 @@ Public Module modPrint
                                 sProdName = Reader.Item("tpProdName").ToString
                                 dOldProdMenge = CDbl(Reader.Item("tpProdVol").ToString)
                                 sOldProdPrice = Reader.Item("tpProdPrice").ToString
-                                sOldPaidDesc = Reader.Item("tpZutaten").ToString
+                                sOldZutaten = Reader.Item("tpZutaten").ToString
                                 sOldSubProdName = Reader.Item("tpBeilage").ToString
                             End If
                         End If
@@ -886,10 +886,10 @@ Public Module modPrint
                         End If
 
                         'Start Zutaten lesen
-                        sOldPaidDesc = Reader.Item("tpZutaten").ToString
+                        sOldZutaten = Reader.Item("tpZutaten").ToString
                         sOldSubProdName = Reader.Item("tpBeilage").ToString
-                        If Not sOldPaidDesc = "" Then
-                            TextCodeField = Split(sOldPaidDesc, ",")
+                        If Not sOldZutaten = "" Then
+                            TextCodeField = Split(sOldZutaten, ",")
                             For iTEL = 0 To UBound(TextCodeField)
                                 items = Liste.Items.Add("")
                                 items.SubItems.Add("ZT")
@@ -936,8 +936,8 @@ Public Module modPrint
                         dGutscheinSumme = dGutscheinSumme + (CDbl(sOldProdPrice) * dOldProdMenge)
                     End If
 
-                    If Not sOldPaidDesc = "" Then
-                        TextCodeField = Split(sOldPaidDesc, ",")
+                    If Not sOldZutaten = "" Then
+                        TextCodeField = Split(sOldZutaten, ",")
                         For iTEL = 0 To UBound(TextCodeField)
                             itemsLast = Liste.Items.Add("")
                             itemsLast.SubItems.Add("ZT")
@@ -1230,7 +1230,7 @@ Public Module modPrint
         Dim sProdName As String = ""
         Dim dNewProdMenge As Double = 0
         Dim sNewProdPrice As String = ""
-        Dim sNewPaidDesc As String = ""
+        Dim sNewZutaten As String = ""
         Dim sNewSubProdName As String = ""
         Dim TextCodeField() As String
         Dim TextBeilage() As String
@@ -1350,7 +1350,7 @@ Public Module modPrint
                             sProdName = Reader.Item("tpProdName").ToString
                             dNewProdMenge = CDbl(Reader.Item("tpNewVol").ToString)
                             sNewProdPrice = Reader.Item("tpProdPrice").ToString
-                            sNewPaidDesc = Reader.Item("tpZutaten").ToString
+                            sNewZutaten = Reader.Item("tpZutaten").ToString
                             sNewSubProdName = Reader.Item("tpBeilage").ToString
                         Else
                             ' Same merge key as the interim bill. Seat and course are not
@@ -1358,7 +1358,7 @@ Public Module modPrint
                             ' row.
                             If sProdName = Reader.Item("tpProdName").ToString And _
                                sNewProdPrice = Reader.Item("tpProdPrice").ToString And _
-                               sNewPaidDesc = Reader.Item("tpZutaten").ToString And _
+                               sNewZutaten = Reader.Item("tpZutaten").ToString And _
                                sNewSubProdName = Reader.Item("tpBeilage").ToString Then
                                 dNewProdMenge = dNewProdMenge + CDbl(Reader.Item("tpNewVol").ToString)
                             Else
@@ -1371,8 +1371,8 @@ Public Module modPrint
                                 Itesms.SubItems.Add(CStr(dNewProdMenge))
                                 Itesms.SubItems.Add(sNewProdPrice)
 
-                                If Not sNewPaidDesc = "" Then
-                                    TextCodeField = Split(sNewPaidDesc, ",")
+                                If Not sNewZutaten = "" Then
+                                    TextCodeField = Split(sNewZutaten, ",")
                                     For iTEL = 0 To UBound(TextCodeField)
                                         Itesms = Liste.Items.Add("")
                                         Itesms.SubItems.Add("ZT")
@@ -1404,7 +1404,7 @@ Public Module modPrint
                                 sProdName = Reader.Item("tpProdName").ToString
                                 dNewProdMenge = CDbl(Reader.Item("tpNewVol").ToString)
                                 sNewProdPrice = Reader.Item("tpProdPrice").ToString
-                                sNewPaidDesc = Reader.Item("tpZutaten").ToString
+                                sNewZutaten = Reader.Item("tpZutaten").ToString
                                 sNewSubProdName = Reader.Item("tpBeilage").ToString
                             End If
                         End If
@@ -1420,10 +1420,10 @@ Public Module modPrint
                         Items.SubItems.Add(Reader.Item("tpProdPrice").ToString)
 
                         'Start Zutaten lesen
-                        sNewPaidDesc = Reader.Item("tpZutaten").ToString
+                        sNewZutaten = Reader.Item("tpZutaten").ToString
                         sNewSubProdName = Reader.Item("tpBeilage").ToString
-                        If Not sNewPaidDesc = "" Then
-                            TextCodeField = Split(sNewPaidDesc, ",")
+                        If Not sNewZutaten = "" Then
+                            TextCodeField = Split(sNewZutaten, ",")
                             For iTEL = 0 To UBound(TextCodeField)
                                 Items = Liste.Items.Add("")
                                 Items.SubItems.Add("ZT")
@@ -1464,8 +1464,8 @@ Public Module modPrint
                     Itesms.SubItems.Add(CStr(dNewProdMenge))
                     Itesms.SubItems.Add(sNewProdPrice)
 
-                    If Not sNewPaidDesc = "" Then
-                        TextCodeField = Split(sNewPaidDesc, ",")
+                    If Not sNewZutaten = "" Then
+                        TextCodeField = Split(sNewZutaten, ",")
                         For iTEL = 0 To UBound(TextCodeField)
                             Itesms = Liste.Items.Add("")
                             Itesms.SubItems.Add("ZT")
