@@ -66,8 +66,8 @@ Public Module modPrint
         Dim _BonPrintWidth As Integer = 0
         Dim _BonHeaderAlign As Integer = 0
         Dim _BonFooterAlign As Integer = 0
-        Dim strHeaderAlign As Integer = 0
-        Dim strFooterAlign As Integer = 0
+        Dim iHeaderAlign As Integer = 0
+        Dim iFooterAlign As Integer = 0
 
         'Start Bedienername lesen
         iSetBP = CInt(INI_ReadValueFromSettFile("GLOBAL", "ZutatenPrint", ""))
@@ -445,21 +445,21 @@ Public Module modPrint
         ' aligned.
         Select Case _BonHeaderAlign
             Case 0
-                strHeaderAlign = 0
+                iHeaderAlign = 0
             Case 1
-                strHeaderAlign = 2
+                iHeaderAlign = 2
             Case 2
-                strHeaderAlign = 1
+                iHeaderAlign = 1
         End Select
         ' Same mapping for the footer: 0 is left, 1 is right and 2 is centred. Other values print
         ' left aligned.
         Select Case _BonFooterAlign
             Case 0
-                strFooterAlign = 0
+                iFooterAlign = 0
             Case 1
-                strFooterAlign = 2
+                iFooterAlign = 2
             Case 2
-                strFooterAlign = 1
+                iFooterAlign = 1
         End Select
         'Start drucken
         Dim hPrinter As Long
@@ -495,7 +495,7 @@ Public Module modPrint
             ' the INI turns the logo off.
             sPrintBon = sPrintBon + Chr(28) & Chr(112) & Chr(iLogoVorne) & Chr(iLogoModusVorne) 'Logo Vorne auswählen 
         End If
-        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(strHeaderAlign) 'Align Header
+        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(iHeaderAlign) 'Align Header
         ' The header font is a number sent as the single ESC ! byte. Title and content fonts are
         ' configured strings passed through changeChar.
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(_BonFontHeaderContent) 'Font Header
@@ -643,7 +643,7 @@ Public Module modPrint
 
         sPrintBon = sPrintBon + Chr(27) & Chr(100) & Chr(1) 'Feed reverse
 
-        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(strFooterAlign) 'Align Footer
+        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(iFooterAlign) 'Align Footer
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(_BonFontFooterContent) 'Font Footer
         ' Trim removes only surrounding spaces, not trailing line breaks, from the footer file.
         sPrintBon = sPrintBon + ConvertToZeichen(Trim(_BonFooterContent)) & changeChar(sLineFeed)
@@ -1050,8 +1050,8 @@ Public Module modPrint
         Dim _BonPrintWidth As Integer = 0
         Dim _BonHeaderAlign As Integer = 0
         Dim _BonFooterAlign As Integer = 0
-        Dim strHeaderAlign As Integer
-        Dim strFooterAlign As Integer
+        Dim iHeaderAlign As Integer
+        Dim iFooterAlign As Integer
 
         Dim TFrom As Encoding = System.Text.Encoding.GetEncoding(1252)
 
@@ -1068,19 +1068,19 @@ Public Module modPrint
         ' centred (ESC a 1).
         Select Case _BonHeaderAlign
             Case 0
-                strHeaderAlign = 0
+                iHeaderAlign = 0
             Case 1
-                strHeaderAlign = 2
+                iHeaderAlign = 2
             Case 2
-                strHeaderAlign = 1
+                iHeaderAlign = 1
         End Select
         Select Case _BonFooterAlign
             Case 0
-                strFooterAlign = 0
+                iFooterAlign = 0
             Case 1
-                strFooterAlign = 2
+                iFooterAlign = 2
             Case 2
-                strFooterAlign = 1
+                iFooterAlign = 1
         End Select
         'Start drucken
         Dim hPrinter As Long
@@ -1111,7 +1111,7 @@ Public Module modPrint
         If iLogoVorne > 0 Then
             sPrintBon = sPrintBon + Chr(28) & Chr(112) & Chr(iLogoVorne) & Chr(iLogoModusVorne) 'Logo Vorne auswählen 
         End If
-        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(strHeaderAlign) 'Align Header
+        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(iHeaderAlign) 'Align Header
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(_BonFontHeaderContent) 'Font Header
         sPrintBon = sPrintBon + ConvertToZeichen(LTrim(_BonHeaderContent)) & changeChar(sLineFeed)
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(0) 'Reset Font
@@ -1186,7 +1186,7 @@ Public Module modPrint
         sPrintBon = sPrintBon + "Kasse: " + ConvertToZeichen(CStr(iKassenID)) & changeChar(sLineFeed)
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(0) 'Reset font
         sPrintBon = sPrintBon + Chr(27) & Chr(100) & Chr(1) 'Feed reverse
-        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(strFooterAlign) 'Align Footer
+        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(iFooterAlign) 'Align Footer
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(_BonFontFooterContent) 'Font Footer
         sPrintBon = sPrintBon + ConvertToZeichen(Trim(_BonFooterContent)) & changeChar(sLineFeed)
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(0) 'Reset font
@@ -1235,12 +1235,12 @@ Public Module modPrint
         Dim TextCodeField() As String
         Dim TextBeilage() As String
         Dim sUeberschrift As String = ""
-        Dim sCombineZR As Integer = 0
+        Dim iCombineZR As Integer = 0
         Dim iSaldoZutaten As Integer = 0
         Dim iSaldoBeilage As Integer = 0
-        Dim sSaldoPreis As Integer = 0
+        Dim iSaldoPreis As Integer = 0
         Dim iGang As Integer = 0
-        Dim iLastGang As String = ""
+        Dim sLastGang As String = ""
         ' The number for this order is the stored Bonnummer plus one, for example 41 gives "42". A
         ' missing or non-numeric setting throws here, outside any Try.
         Dim sBonNr As String = (CDbl(INI_ReadValueFromSettFile("GLOBAL", "Bonnummer", "")) + 1)
@@ -1249,10 +1249,10 @@ Public Module modPrint
         'Start SaldoZutaten
         iSaldoZutaten = CInt(INI_ReadValueFromSettFile("GLOBAL", "ZutatenSaldoPrint", ""))
         iSaldoBeilage = CInt(INI_ReadValueFromSettFile("GLOBAL", "BeilagenSaldoPrint", ""))
-        sCombineZR = CInt(INI_ReadValueFromSettFile("GLOBAL", "CombineZwischenrechnung", ""))
+        iCombineZR = CInt(INI_ReadValueFromSettFile("GLOBAL", "CombineZwischenrechnung", ""))
         iGang = CInt(INI_ReadValueFromSettFile("GLOBAL", "GangVisible", ""))
         Dim iSitzplatzVisible As Integer = CInt(INI_ReadValueFromSettFile("GLOBAL", "SitzVisible", ""))
-        sSaldoPreis = CInt(INI_ReadValueFromSettFile("GLOBAL", "SaldoPreis", ""))
+        iSaldoPreis = CInt(INI_ReadValueFromSettFile("GLOBAL", "SaldoPreis", ""))
         'End SaldoZutaten
 
         Select Case intArtikelMode
@@ -1313,7 +1313,7 @@ Public Module modPrint
 
         'Start Artikel lesen
         SqlCommand = ""
-        If sCombineZR = 1 Then
+        If iCombineZR = 1 Then
             ' The printed quantity is tpProdVol − tpBestellPrint, and only rows where that is
             ' above 0 are read. With 5 ordered and 3 already printed, 2 are printed. This method
             ' only reads tpBestellPrint and never raises it. Vouchers (PLU GSA) never reach an
@@ -1341,7 +1341,7 @@ Public Module modPrint
             Reader = Command.ExecuteReader()
             While Reader.Read
                 If Reader.Item("tpProdName") <> "" Then
-                    If sCombineZR = 1 Then
+                    If iCombineZR = 1 Then
                         If iTEL = 0 Then
                             sNewProdNr = Reader.Item("ID").ToString
                             sPlu = Reader.Item("tpPLU").ToString
@@ -1454,7 +1454,7 @@ Public Module modPrint
             conn.Close()
             'ProdName drucken
             If Not sProdName = "" Then
-                If sCombineZR = 1 Then
+                If iCombineZR = 1 Then
                     Dim Itesms As ListViewItem
                     Itesms = Liste.Items.Add(sNewProdNr)
                     Itesms.SubItems.Add(sPlu)
@@ -1585,8 +1585,8 @@ Public Module modPrint
         Dim _BonPrintWidth As Integer = 0
         Dim _BonHeaderAlign As Integer = 0
         Dim _BonFooterAlign As Integer = 0
-        Dim strHeaderAlign As Integer
-        Dim strFooterAlign As Integer
+        Dim iHeaderAlign As Integer
+        Dim iFooterAlign As Integer
 
         Dim TFrom As Encoding = System.Text.Encoding.GetEncoding(1252)
 
@@ -1601,19 +1601,19 @@ Public Module modPrint
 
         Select Case _BonHeaderAlign
             Case 0
-                strHeaderAlign = 0
+                iHeaderAlign = 0
             Case 1
-                strHeaderAlign = 2
+                iHeaderAlign = 2
             Case 2
-                strHeaderAlign = 1
+                iHeaderAlign = 1
         End Select
         Select Case _BonFooterAlign
             Case 0
-                strFooterAlign = 0
+                iFooterAlign = 0
             Case 1
-                strFooterAlign = 2
+                iFooterAlign = 2
             Case 2
-                strFooterAlign = 1
+                iFooterAlign = 1
         End Select
         'Start drucken
         Dim hPrinter As Long
@@ -1679,16 +1679,16 @@ Public Module modPrint
                     If Not Liste.Items(iTEL).SubItems(1).Text = "ZT" And _
                         Not Liste.Items(iTEL).SubItems(1).Text = "BL" Then
                         If iTEL = 0 Then
-                            iLastGang = Liste.Items(iTEL).SubItems(3).Text
-                            If Not iLastGang = "" And Not iLastGang = "0" Then
-                                sPrintBon = sPrintBon + "     " + ConvertToZeichen("Gang: " & iLastGang) & changeChar(sLineFeed)
+                            sLastGang = Liste.Items(iTEL).SubItems(3).Text
+                            If Not sLastGang = "" And Not sLastGang = "0" Then
+                                sPrintBon = sPrintBon + "     " + ConvertToZeichen("Gang: " & sLastGang) & changeChar(sLineFeed)
                             End If
                         Else
-                            If Not iLastGang = Liste.Items(iTEL).SubItems(3).Text Then
+                            If Not sLastGang = Liste.Items(iTEL).SubItems(3).Text Then
                                 If Not Liste.Items(iTEL).SubItems(3).Text = "" Then
                                     sPrintBon = sPrintBon + "     " + ConvertToZeichen("Gang: " + Liste.Items(iTEL).SubItems(3).Text) & changeChar(sLineFeed)
                                 End If
-                                iLastGang = Liste.Items(iTEL).SubItems(3).Text
+                                sLastGang = Liste.Items(iTEL).SubItems(3).Text
                             End If
                         End If
                     End If
@@ -1708,7 +1708,7 @@ Public Module modPrint
                                 sPrintBon = sPrintBon + Right("  " & Liste.Items(iTEL).SubItems(5).Text, 2) + " x " + ConvertToZeichen(Left(Liste.Items(iTEL).SubItems(4).Text, 35)) & changeChar(sLineFeed)
                                 ' SaldoPreis = 1 prints the unit price under the article. It is
                                 ' not multiplied by the quantity.
-                                If sSaldoPreis = 1 Then
+                                If iSaldoPreis = 1 Then
                                     sPrintBon = sPrintBon + "     " + Format(CDbl(Liste.Items(iTEL).SubItems(6).Text), "#,##0.00;") + " " + ConvertToZeichen(sSmCurrency) & changeChar(sLineFeed)
                                 End If
                             End If
@@ -1776,10 +1776,10 @@ Public Module modPrint
         Dim TextCodeField() As String
         Dim TextBeilage() As String
         Dim sUeberschrift As String = ""
-        Dim sCombineZR As Integer = 0
+        Dim iCombineZR As Integer = 0
         Dim iSaldoZutaten As Integer = 0
         Dim iSaldoBeilage As Integer = 0
-        Dim sSaldoPreis As Integer = 0
+        Dim iSaldoPreis As Integer = 0
         Dim iGang As Integer = 0
         Dim sBonNr As String = (CDbl(INI_ReadValueFromSettFile("GLOBAL", "Bonnummer", "")) + 1)
         Dim iTEL As Integer = 0
@@ -1787,10 +1787,10 @@ Public Module modPrint
         'Start SaldoZutaten
         iSaldoZutaten = CInt(INI_ReadValueFromSettFile("GLOBAL", "ZutatenTalonPrint", ""))
         iSaldoBeilage = CInt(INI_ReadValueFromSettFile("GLOBAL", "BeilagenTalonPrint", ""))
-        sCombineZR = CInt(INI_ReadValueFromSettFile("GLOBAL", "CombineZwischenrechnung", ""))
+        iCombineZR = CInt(INI_ReadValueFromSettFile("GLOBAL", "CombineZwischenrechnung", ""))
         iGang = CInt(INI_ReadValueFromSettFile("GLOBAL", "GangVisible", ""))
         Dim iSitzplatzVisible As Integer = CInt(INI_ReadValueFromSettFile("GLOBAL", "SitzVisible", ""))
-        sSaldoPreis = CInt(INI_ReadValueFromSettFile("GLOBAL", "SaldoPreis", ""))
+        iSaldoPreis = CInt(INI_ReadValueFromSettFile("GLOBAL", "SaldoPreis", ""))
         'End SaldoZutaten
 
         Select Case intArtikelMode
@@ -2043,8 +2043,8 @@ Public Module modPrint
         Dim _BonPrintWidth As Integer = 0
         Dim _BonHeaderAlign As Integer = 0
         Dim _BonFooterAlign As Integer = 0
-        Dim strHeaderAlign As Integer
-        Dim strFooterAlign As Integer
+        Dim iHeaderAlign As Integer
+        Dim iFooterAlign As Integer
 
         Dim TFrom As Encoding = System.Text.Encoding.GetEncoding(1252)
 
@@ -2059,19 +2059,19 @@ Public Module modPrint
 
         Select Case _BonHeaderAlign
             Case 0
-                strHeaderAlign = 0
+                iHeaderAlign = 0
             Case 1
-                strHeaderAlign = 2
+                iHeaderAlign = 2
             Case 2
-                strHeaderAlign = 1
+                iHeaderAlign = 1
         End Select
         Select Case _BonFooterAlign
             Case 0
-                strFooterAlign = 0
+                iFooterAlign = 0
             Case 1
-                strFooterAlign = 2
+                iFooterAlign = 2
             Case 2
-                strFooterAlign = 1
+                iFooterAlign = 1
         End Select
         'Start drucken
         Dim hPrinter As Long
@@ -2243,8 +2243,8 @@ Public Module modPrint
         Dim _BonFooterContent As String = ""
         Dim _BonPrintWidth As Integer = 0
         Dim _BonHeaderAlign As Integer = 0
-        Dim strHeaderAlign As Integer
-        Dim strFooterAlign As Integer
+        Dim iHeaderAlign As Integer
+        Dim iFooterAlign As Integer
         Dim _BonFooterAlign As Integer = 0
 
         Dim sKartenText As String = ""
@@ -2325,19 +2325,19 @@ Public Module modPrint
         ' 2 prints centred.
         Select Case _BonHeaderAlign
             Case 0
-                strHeaderAlign = 0
+                iHeaderAlign = 0
             Case 1
-                strHeaderAlign = 2
+                iHeaderAlign = 2
             Case 2
-                strHeaderAlign = 1
+                iHeaderAlign = 1
         End Select
         Select Case _BonFooterAlign
             Case 0
-                strFooterAlign = 0
+                iFooterAlign = 0
             Case 1
-                strFooterAlign = 2
+                iFooterAlign = 2
             Case 2
-                strFooterAlign = 1
+                iFooterAlign = 1
         End Select
         ' zPrice has to be a number in the current culture. CDbl throws otherwise, outside any
         ' Try, before the printer is opened.
@@ -2371,7 +2371,7 @@ Public Module modPrint
         If iLogoVorne > 0 Then
             sPrintBon = sPrintBon + Chr(28) & Chr(112) & Chr(iLogoVorne) & Chr(iLogoModusVorne) 'Logo Vorne auswählen 
         End If
-        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(strHeaderAlign) 'Align Header
+        sPrintBon = sPrintBon + Chr(27) & Chr(97) & Chr(iHeaderAlign) 'Align Header
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(_BonFontHeaderContent) 'Font Header
         sPrintBon = sPrintBon + ConvertToZeichen(LTrim(_BonHeaderContent)) & changeChar(sLineFeed)
         sPrintBon = sPrintBon + Chr(27) & Chr(33) & Chr(0) 'Reset Font
