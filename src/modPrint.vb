@@ -28,9 +28,7 @@ Public Module modPrint
         ' A twelfth TBL_TAX row throws inside the read Try, and every rate after it is missing
         ' from the table.
         Dim strTax(10, 3) As String
-        Dim strPaid(0, 5) As String
         Dim dSumme As Double = 0
-        Dim strSumme As String = ""
         Dim sCashMode As String = ""
         Dim sPaidDate As String = ""
         Dim sTischText As String = ""
@@ -53,7 +51,6 @@ Public Module modPrint
         Dim sZutaten As String = ""
         Dim sBeilage As String = ""
         Dim _tmpTextCode() As String
-        Dim sPaid As String = ""
         Dim dPaid As Double = 0
         Dim sMwSt As String = ""
         Dim sCurrency As String = ""
@@ -531,7 +528,6 @@ Public Module modPrint
                     ' GetBonFormule formats the article line from the whole list row.
                     sPrintBon = sPrintBon + ConvertToZeichen(GetBonFormule(Liste.Items(iTEL))) & changeChar(sLineFeed)
 
-                    sPaid = Liste.Items(iTEL).SubItems(3).Text
                     ' Line gross is unit price × quantity, for example 3.50 × 2 = 7.00. Both
                     ' values come back from the list as text and are parsed in the same current
                     ' culture that wrote them.
